@@ -2,7 +2,7 @@ Option Compare Text
 
 Public Class fMain
 
-    Friend Declare Auto Function Unlha Lib "Unlha32.dll" (ByVal hWnd As Integer, ByVal szCmdLine As String, ByVal szOutput As String, ByVal dwSize As Integer) As Integer
+    Friend Declare Auto Function Unlha Lib "Unlha32.dll" (ByVal hWnd As Integer, ByVal szCmdLine As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPTStr)> ByVal szOutput As String, ByVal dwSize As Integer) As Integer
 
     Private strCmdPath As String = ""
 
@@ -334,11 +334,11 @@ Public Class fMain
                     proc = New System.Diagnostics.Process
                     Select Case Environment.OSVersion.Version.Major
                         Case 5
-                            proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe" & ControlChars.Quote
+                            proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe"
                             proc.StartInfo.Arguments = "/s /i " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
                             proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                         Case Else
-                            proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe" & ControlChars.Quote
+                            proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe"
                             proc.StartInfo.Arguments = "import " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
                             proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                     End Select
@@ -560,12 +560,12 @@ Public Class fMain
             regexportpath = Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe"
             Select Case Environment.OSVersion.Version.Major
                 Case 5
-                    proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe" & ControlChars.Quote
-                    proc.StartInfo.Arguments = "/s /e " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote & " HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Explorer\MenuOrder\Favorites"
+                    proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe"
+                    proc.StartInfo.Arguments = "/s /e " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote & " " & ControlChars.Quote & "HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Explorer\MenuOrder\Favorites" & ControlChars.Quote
                     proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                 Case Else
-                    proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe" & ControlChars.Quote
-                    proc.StartInfo.Arguments = "export HKCU\Software\Microsoft\Windows\CurrentVersion\Explorer\MenuOrder\Favorites " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
+                    proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe"
+                    proc.StartInfo.Arguments = "export " & ControlChars.Quote & "HKCU\Software\Microsoft\Windows\CurrentVersion\Explorer\MenuOrder\Favorites" & ControlChars.Quote & " " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
                     proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
             End Select
             proc.Start()
@@ -952,11 +952,11 @@ Public Class fMain
                 proc = New System.Diagnostics.Process
                 Select Case Environment.OSVersion.Version.Major
                     Case 5
-                        proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe" & ControlChars.Quote
+                        proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe"
                         proc.StartInfo.Arguments = "/s /i " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
                         proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                     Case Else
-                        proc.StartInfo.FileName = ControlChars.Quote & Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe" & ControlChars.Quote
+                        proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe"
                         proc.StartInfo.Arguments = "import " & ControlChars.Quote & Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP\Favorites.reg" & ControlChars.Quote
                         proc.StartInfo.WindowStyle = System.Diagnostics.ProcessWindowStyle.Hidden
                 End Select
