@@ -26,7 +26,6 @@ Module Reg
         subKey = path.Substring(Math.Min(i + 1, path.Length))
         Select Case path.Substring(0, i).ToUpperInvariant()
             Case "HKCU", "HKEY_CURRENT_USER" : Return Registry.CurrentUser
-            Case "HKLM", "HKEY_LOCAL_MACHINE" : Return Registry.LocalMachine
         End Select
         Throw New ArgumentException("Invalid key name: " & path)
     End Function
@@ -112,8 +111,6 @@ Module Reg
                 ElseIf data.StartsWith("hex:") Then
                     key.SetValue(name, Array.ConvertAll(data.Substring(4).Split(New Char() {","c}, StringSplitOptions.RemoveEmptyEntries), _
                                                         Function(b) Convert.ToByte(b, 16)), RegistryValueKind.Binary)
-                ElseIf data = "-" Then
-                    key.DeleteValue(name, False)
                 End If
             End If
         Next
