@@ -153,6 +153,7 @@ Public Class fMain
                 lngErrorCode = Unlha(0, strCommand, Nothing, Nothing)
                 '解凍処理が成功かどうか
                 If lngErrorCode <> 0 Then
+                    Me.Cursor = System.Windows.Forms.Cursors.Default
                     Exit Try
                 Else
                     txtStatus.Text = txtStatus.Text & "  > 完了"
@@ -309,8 +310,8 @@ Public Class fMain
                         objReader = New System.IO.StreamReader(strTargetPath, System.Text.Encoding.Default)
                         While objReader.Peek() >= 0
                             strFileName = objReader.ReadLine
-                            strTargetPath = strFavoritesPath & "\" & strFileName.Split("|")(0)
-                            If (System.IO.Directory.Exists(strTargetPath)) Then
+                            strTargetPath = System.IO.Path.GetFullPath(strFavoritesPath & "\" & strFileName.Split("|")(0))
+                            If (System.IO.Directory.Exists(strTargetPath)) And strTargetPath.StartsWith(System.IO.Path.GetFullPath(strFavoritesPath & "\")) Then
                                 dirInfo = New System.IO.DirectoryInfo(strTargetPath)
                                 dirInfo.Attributes = dirInfo.Attributes Or CInt(strFileName.Split("|")(1))
                                 dirInfo = Nothing
@@ -593,6 +594,7 @@ Public Class fMain
             lngErrorCode = Unlha(0, strCommand, Nothing, Nothing)
             '圧縮処理が成功かどうか
             If lngErrorCode <> 0 Then
+                Me.Cursor = System.Windows.Forms.Cursors.Default
                 Exit Try
             End If
             strExDirPath = Environment.GetEnvironmentVariable("Temp") & "\IEFTEMP.lzh"
@@ -772,6 +774,7 @@ Public Class fMain
             lngErrorCode = Unlha(0, strCommand, Nothing, Nothing)
             '解凍処理が成功かどうか
             If lngErrorCode <> 0 Then
+                Me.Cursor = System.Windows.Forms.Cursors.Default
                 Exit Try
             Else
                 txtStatus.Text = txtStatus.Text & "  > 完了"
@@ -927,8 +930,8 @@ Public Class fMain
                     objReader = New System.IO.StreamReader(strTargetPath, System.Text.Encoding.Default)
                     While objReader.Peek() >= 0
                         strFileName = objReader.ReadLine
-                        strTargetPath = strFavoritesPath & "\" & strFileName.Split("|")(0)
-                        If (System.IO.Directory.Exists(strTargetPath)) Then
+                        strTargetPath = System.IO.Path.GetFullPath(strFavoritesPath & "\" & strFileName.Split("|")(0))
+                        If (System.IO.Directory.Exists(strTargetPath)) And strTargetPath.StartsWith(System.IO.Path.GetFullPath(strFavoritesPath & "\")) Then
                             dirInfo = New System.IO.DirectoryInfo(strTargetPath)
                             dirInfo.Attributes = dirInfo.Attributes Or CInt(strFileName.Split("|")(1))
                             dirInfo = Nothing

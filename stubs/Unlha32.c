@@ -82,9 +82,13 @@ int Unlha(int hWnd, const char *szCmdLine, char *szOutput, int dwSize)
             free(argv);
         }
     } else if (cmd && archive && dir && strcmp(cmd, "e") == 0) {
-        char *args[] = { "jlha", "xfy", archive, NULL };
+        /* jlha runs in dir, so it is given the archive's full path; it says nothing of a file
+         * that is no archive, so nothing unpacked counts as failure */
+        char *full = realpath(archive, NULL);
+        char *args[] = { "jlha", "xfy", full, NULL };
         mkdir(dir, 0777);
-        result = access(archive, R_OK) != 0 || run_jlha(dir, args);
+        result = full == NULL || run_jlha(dir, args) || (n = scandir(dir, &names, not_dots, alphasort)) <= 0;
+        free(full);
     }
     for (i = 0; i < n; i++) free(names[i]);
     free(names);

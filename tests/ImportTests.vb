@@ -14,6 +14,10 @@ Public Class ImportTests
         desk.Answer("Return")
         desk.Program.Kill()
         desk.Program.WaitForExit()
+        ' An attribute list that makes Dev read-only and names a folder beside the favorites
+        Directory.CreateDirectory(Path.Combine(desk.Home, "outside"))
+        File.WriteAllText(Path.Combine(desk.Home, "DirAttributes.lst"), "Dev|1" & vbCrLf & "..\outside|1")
+        desk.Run("jlha", "ay", ief, "DirAttributes.lst")
 
         Directory.Delete(desk.Favorites, True)
         desk.MakeFavorites("top.url", "Other/o.url")
@@ -24,6 +28,7 @@ Public Class ImportTests
     Private Sub AssertRestored(ByVal desk As Desktop)
         Assert.Equal(Saved, Desktop.Tree(desk.Favorites))
         Assert.Empty(Directory.GetDirectories(desk.Home, "Favorites(*"))
+        Assert.Matches("^dr-.*\ndrw", desk.Run("stat", "-c", "%A", Path.Combine(desk.Favorites, "Dev"), Path.Combine(desk.Home, "outside")))
         Dim reg As String = desk.RegExport()
         Assert.Contains("[" & Desktop.MenuOrder & "]" & vbCrLf & """Order""=hex:01,02,03" & vbCrLf, reg)
         Assert.Contains("[" & Desktop.MenuOrder & "\Links]" & vbCrLf & """Order""=hex:04,05" & vbCrLf, reg, StringComparison.OrdinalIgnoreCase)
@@ -36,6 +41,13 @@ Public Class ImportTests
             Dim before As String = Desktop.Tree(desk.Favorites) & desk.RegExport()
             desk.Start()
             desk.Import(ief)
+            desk.Answer("Return")
+            Assert.Equal(before, Desktop.Tree(desk.Favorites) & desk.RegExport())
+
+            ' A file that is no archive fails and leaves the favorites as they are
+            File.WriteAllText(Path.Combine(desk.Home, "bad.IEF"), "no archive")
+            desk.Import(Path.Combine(desk.Home, "bad.IEF"))
+            desk.Answer("y")
             desk.Answer("Return")
             Assert.Equal(before, Desktop.Tree(desk.Favorites) & desk.RegExport())
 
