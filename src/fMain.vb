@@ -84,7 +84,6 @@ Public Class fMain
                 Dim enc As System.Text.Encoding
                 Dim regKey As Microsoft.Win32.RegistryKey
                 Dim proc As System.Diagnostics.Process
-                Dim reg As String
                 Dim strErr As String = ""
                 Dim lngNumber As Long
                 Dim lngFavPath As Long
@@ -423,28 +422,18 @@ Public Class fMain
             Dim sfd As System.Windows.Forms.SaveFileDialog
             Dim strZipPath As String
             Dim strFavoritesPath As String
-            Dim strFileName As String
             Dim strDirName As String
             Dim strDirectories() As String
             Dim strFiles() As String
             Dim dirInfo As System.IO.DirectoryInfo
-            Dim fileInfo As System.IO.FileInfo
-            Dim directories() As String
-            Dim files() As String
-            Dim IEname As String
-            Dim fbname As String
             Dim objWriter As System.IO.StreamWriter
-            Dim retStr As String
-            Dim enc As System.Text.Encoding
             Dim regKey As Microsoft.Win32.RegistryKey
             Dim proc As System.Diagnostics.Process
-            Dim regexportpath As String
             Dim strCommand As String
             Dim lngErrorCode As Integer
             Dim strExDirPath As String
             Dim strTargetPath As String
             Dim strErr As String = ""
-            Dim lngNumber As Long
             Dim lngFavPath As Long
             Dim lngTempPath As Long
             Dim strDirectoryAttributes As String = ""
@@ -558,7 +547,6 @@ Public Class fMain
             txtStatus.Text = txtStatus.Text & "   > お気に入りの並び順を保存"
             Me.Refresh()
             proc = New System.Diagnostics.Process
-            regexportpath = Environment.GetEnvironmentVariable("SystemRoot") & "\system32\reg.exe"
             Select Case Environment.OSVersion.Version.Major
                 Case 5
                     proc.StartInfo.FileName = Environment.GetEnvironmentVariable("SystemRoot") & "\regedit.exe"
@@ -681,7 +669,6 @@ Public Class fMain
             Dim enc As System.Text.Encoding
             Dim regKey As Microsoft.Win32.RegistryKey
             Dim proc As System.Diagnostics.Process
-            Dim reg As String
             Dim strErr As String = ""
             Dim lngNumber As Long
             Dim lngFavPath As Long
