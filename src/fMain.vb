@@ -11,7 +11,7 @@ Public Class fMain
         Dim strCmdLine() As String
         Dim strPath As String
         Dim strMessage As String
-        Dim c As Integer
+        Dim intAnswer As Integer
 
         Try
             Me.Text = Me.Text & Application.ProductVersion
@@ -30,9 +30,9 @@ Public Class fMain
                              "この処理を行なうと現在のお気に入りが選択されたお気に入りに全て書き換わります。" & Environment.NewLine & Environment.NewLine & _
                              "インポート処理を実行する場合は <はい> を、中止する場合は <いいえ> を選択してください。"
 
-                c = MessageBox.Show(strMessage, Application.ProductName, System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxDefaultButton.Button2)
+                intAnswer = MessageBox.Show(strMessage, Application.ProductName, System.Windows.Forms.MessageBoxButtons.YesNo, System.Windows.Forms.MessageBoxIcon.Information, System.Windows.Forms.MessageBoxDefaultButton.Button2)
 
-                If c = vbYes Then
+                If intAnswer = vbYes Then
 
                     strCmdPath = strPath
 
@@ -85,7 +85,7 @@ Public Class fMain
                 Dim regKey As Microsoft.Win32.RegistryKey
                 Dim proc As System.Diagnostics.Process
                 Dim strErr As String = ""
-                Dim lngNumber As Long
+                Dim lngBackupPath As Long
                 Dim lngFavPath As Long
 
                 flgResult = False
@@ -114,10 +114,10 @@ Public Class fMain
                 '------------------------------------------------------------------------------------------------------
                 strErr = ""
                 lngFavPath = strFavoritesPath.Length
-                lngNumber = (strFavoritesPath & "(yyyy-MM-dd)").Length
+                lngBackupPath = (strFavoritesPath & "(yyyy-MM-dd)").Length
                 strFiles = System.IO.Directory.GetFiles(strFavoritesPath, "*", System.IO.SearchOption.AllDirectories)
                 For Each fileName In strFiles
-                    If (fileName.Length - lngFavPath + lngNumber) >= 260 Then
+                    If (fileName.Length - lngFavPath + lngBackupPath) >= 260 Then
                         If strErr.Length > 0 Then
                             strErr = strErr & Environment.NewLine & Environment.NewLine
                         End If
@@ -670,7 +670,7 @@ Public Class fMain
             Dim regKey As Microsoft.Win32.RegistryKey
             Dim proc As System.Diagnostics.Process
             Dim strErr As String = ""
-            Dim lngNumber As Long
+            Dim lngBackupPath As Long
             Dim lngFavPath As Long
 
             flgResult = False
@@ -722,10 +722,10 @@ Public Class fMain
             '------------------------------------------------------------------------------------------------------
             strErr = ""
             lngFavPath = strFavoritesPath.Length
-            lngNumber = (strFavoritesPath & "(yyyy-MM-dd)").Length
+            lngBackupPath = (strFavoritesPath & "(yyyy-MM-dd)").Length
             strFiles = System.IO.Directory.GetFiles(strFavoritesPath, "*", System.IO.SearchOption.AllDirectories)
             For Each fileName In strFiles
-                If (fileName.Length - lngFavPath + lngNumber) >= 260 Then
+                If (fileName.Length - lngFavPath + lngBackupPath) >= 260 Then
                     If strErr.Length > 0 Then
                         strErr = strErr & Environment.NewLine & Environment.NewLine
                     End If
